@@ -63,9 +63,8 @@ Public Class Iva
             Codigo_Cuenta_Credito = "NULL"
         End If
 
-        ' Prioridad is compared as a number, so it must hold numeric text; any other text throws
-        ' here, before the Try.
-        If Prioridad = 1 Then
+        ' Val gives 0 for empty or non-numeric text, which clears no priority.
+        If Val(Prioridad) = 1 Then
             ' Clears the current preferred rate of the company first, so only one rate stays
             ' preferred; this runs outside the Try, so a failed insert leaves the company with
             ' none.
@@ -141,12 +140,12 @@ Public Class Iva
         cnn = New SqlConnection
         cnn = ser.Abrir
 
-        b = DateTime.Parse(Now, formato)
+        b = DateTime.Parse(Now.ToString(formato), formato)
         strFecha = b
 
         ' The row being changed is cleared as well, and the UPDATE below sets its own priority
         ' again.
-        If Prioridad = 1 Then
+        If Val(Prioridad) = 1 Then
             If sentFuncion.ExistePrioridad("IVA", "CODIVA", EmpCodigo, "codempresa", "prioridad") = True Then
                 sentFuncion.EstablerPrioridad("IVA", codUsuario, EmpCodigo, "CODUSUARIO", "FECGRA", "codempresa", "prioridad", 0)
             End If

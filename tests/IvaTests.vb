@@ -67,6 +67,8 @@ Public Class IvaTests
         Assert.Equal("Nuevo", CStr(fila("DESIVA")))
         Assert.Equal(9L, fila("CODUSUARIO"))
         Assert.Equal(0L, fila("CODCUENTAHABER"))
+        CultureInfo.CurrentCulture = New CultureInfo("fr-CA")
+        Assert.True(iva.Modificar(codigo, 9, 2, "99", "Nuevo", "5", "1", "0", "1", ""))
     End Sub
 
     <Fact>
