@@ -45,7 +45,6 @@ Public Class Iva
                    ByVal Codigo_Cuenta_Credito As String) As Integer
 
 
-        cnn = New SqlConnection
         cnn = ser.Abrir
 
         ' A result of 0 is replaced by 1, so a valid code is never 0.
@@ -75,7 +74,6 @@ Public Class Iva
 
 
         Try
-            sql = ""
             sql = "INSERT INTO IVA(CODIVA, CODUSUARIO, CODEMPRESA, NUMIVA, DESIVA, FECGRA, PORCENTAJEIVA, COHEFICIENTE, PRIORIDAD, CUENTADEBE, CUENTAHABER) VALUES( " & _
             "@CODIVA, @CODUSUARIO, @CODEMPRESA, @NUMIVA, " & _
             "@DESIVA, GETDATE(), " & _
@@ -110,7 +108,6 @@ Public Class Iva
 
     Public Function Eliminar(ByVal valor_de_la_clave_primaria As String) As Boolean
         cnn = ser.Abrir
-        sql = ""
         Try
             sql = "DELETE FROM IVA " & _
                   "WHERE CODIVA = @CODIVA"
@@ -137,7 +134,6 @@ Public Class Iva
                         ByVal Prioridad As String, _
                         ByVal Codigo_Cuenta_Debito As String, _
                         ByVal Codigo_Cuenta_Credito As String) As Boolean
-        cnn = New SqlConnection
         cnn = ser.Abrir
 
         b = DateTime.Parse(Now.ToString(formato), formato)
@@ -161,7 +157,6 @@ Public Class Iva
 
 
         Try
-            sql = ""
             ' NUMIVA and CODEMPRESA are not updated, so a rate keeps its number and company.
             sql = "UPDATE IVA SET " & _
                     "CODUSUARIO = @CODUSUARIO, " & _
@@ -192,9 +187,7 @@ Public Class Iva
     End Function
 
     Public Function DsRecorrerCodigo(ByVal cod_empresa As Long) As Data.DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
         ' cod_empresa is a Long, so the concatenated text is always a number.
         da = New SqlClient.SqlDataAdapter("SELECT CODIVA FROM IVA WHERE CODEMPRESA = " & cod_empresa & "", cnn)
         ds = New DataSet
@@ -204,10 +197,7 @@ Public Class Iva
     End Function
     Public Function DsRecorrerDescripcion(ByVal codigo_de_busqueda As Long, _
                                           ByVal cod_empresa As Long) As Data.DataSet
-        cnn = New SqlConnection
         cnn = ser.Abrir
-        da = New SqlDataAdapter
-        sql = ""
         sql = " SELECT I.CODUSUARIO, RTRIM(I.DESIVA) AS DESIVA, RTRIM(I.NUMIVA) AS NUMIVA, " & _
                "  I.FECGRA, I.PORCENTAJEIVA, I.COHEFICIENTE, I.PRIORIDAD,  " & _
                " ISNULL(I.CUENTADEBE, 0) AS CODCUENTADEBE,  " & _
