@@ -18,10 +18,7 @@ Public Class Iva
     Private dr As SqlDataReader
     Private da As SqlDataAdapter
     Private cnn As SqlConnection
-    Private strFecha As String
-    Private formato As New System.Globalization.CultureInfo("es-PY", True)
     Private fecha As Date
-    Private b As DateTime
 
     ''' <summary>
     ''' "NULL" is only a marker set by the callers below; it becomes DBNull so the account column
@@ -135,9 +132,6 @@ Public Class Iva
                         ByVal Codigo_Cuenta_Debito As String, _
                         ByVal Codigo_Cuenta_Credito As String) As Boolean
         cnn = ser.Abrir
-
-        b = DateTime.Parse(Now.ToString(formato), formato)
-        strFecha = b
 
         ' The row being changed is cleared as well, and the UPDATE below sets its own priority
         ' again.
