@@ -12,7 +12,6 @@ Public Class Iva
     Private sql As String
     Private ser As New BD.ABD
     Private sentFuncion As New Funcion.Funcion
-    Private Sentfuncion2 As New Funcion.Cadenas
     Private cmd As SqlClient.SqlCommand
     Private ds As DataSet
     Private dr As SqlDataReader
