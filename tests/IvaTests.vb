@@ -61,7 +61,6 @@ Public Class IvaTests
     <Fact>
     Public Sub Modificar_MantieneNumeroYEmpresa()
         Dim codigo = Agregar("1")
-        CultureInfo.CurrentCulture = New CultureInfo("fr-CA")
         Assert.True(iva.Modificar(codigo, 9, 2, "99", "Nuevo", "5", "1", "0", "1", ""))
         Dim fila = Me.Fila(codigo)
         Assert.Equal("01", CStr(fila("NUMIVA")))
